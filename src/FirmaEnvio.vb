@@ -609,7 +609,7 @@ Public Class FirmaEnvio
             txml.LeeNodo(MGeneral.Tramite.strXmleDocRespuestaNE, "Contenido", PrimeraParte)
 
             'Decodifica el contenido en base 64
-            SegundaParte = miBase64.CadenaBase64ACadena(PrimeraParte)
+            SegundaParte = miBase64.CadenaBase64ACadena(PrimeraParte, "ISO-8859-1")
             MGeneral.Tramite.strXmlAcuseEntrada = SegundaParte
 
             Dim oReportePreviewService As New ReportePreviewService

@@ -1,0 +1,3 @@
+Friend Class frmConfirmarEnvio
+    Inherits System.Windows.Forms.Form
+End Class

@@ -1,0 +1,3 @@
+Friend Class frmSeleccionCertificados
+    Inherits System.Windows.Forms.Form
+End Class
