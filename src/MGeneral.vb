@@ -32,6 +32,7 @@ Module MGeneral
         Dim deverror As Boolean = False
 
         ' Inicializa las clases globales y carga la configuración
+        EstablecerCultura()
 
         Idioma = New cIdioma("es")
         Tramite = New cTramite
