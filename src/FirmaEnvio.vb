@@ -864,7 +864,7 @@ Public Class FirmaEnvio
             Select Case oZipUtil.DescomprimirUnFichero(MGeneral.Tramite.PathFicheroZip, MGeneral.Tramite.PathFicheroDPR, _vprogreso, miMensaje)
 
                 Case cZipUtil.eCodigoRetorno.CanceladoPorElUsuario
-                    MGeneral.Tramite.AsignaRespuesta(eCodigoRespuesta.GenerarZipCancelado, String.Empty)
+                    MGeneral.Tramite.AsignaRespuesta(eCodigoRespuesta.ExtraerZipCancelado, String.Empty)
                     Return False
 
                 Case cZipUtil.eCodigoRetorno.Excepcion
