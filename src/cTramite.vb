@@ -83,9 +83,7 @@ Friend Class cTramite
     Public Sub AsignaRespuesta(ByVal Codigo As FirmaEnvio.eCodigoRespuesta, ByVal Texto As String, Optional ByVal Parametro1 As String = Nothing, Optional ByVal Parametro2 As String = Nothing)
         CodigoRespuesta = Codigo
         Dim descripcion As String = MGeneral.Idioma.MaestroObtenerDescripcion("CodigosRespuesta", CInt(Codigo).ToString)
-        If Parametro1 IsNot Nothing OrElse Parametro2 IsNot Nothing Then
-            descripcion = String.Format(descripcion, Parametro1, Parametro2)
-        End If
+        descripcion = descripcion.Replace("{0}", Parametro1).Replace("{1}", Parametro2)
         If Not Formato.ValorNulo(Texto) Then descripcion &= ": " & Texto
         DescripcionRespuesta = descripcion
     End Sub
@@ -192,15 +190,13 @@ Friend Class cTramite
         Dim txml As New XmlTexto
         Dim cadena As String = StrXml
         Dim datos As String = String.Empty
-        Dim descartado As String = String.Empty
         Dim sello As String = String.Empty
         Dim fecha As String = String.Empty
         Dim hora As String = String.Empty
         Try
             CadError = String.Empty
+            ' Los nodos propios del DPR van antes que Datos_PRIVADO, que repite algunos nombres
             datos = LeeObligatorio(txml, cadena, "Datos", "RENTERIX-DPR/Datos")
-            ' Quita los datos del eDoc, que repiten nombres de nodos (Numero_Documento, Presentante...)
-            txml.LeeNodo(datos, "Datos_PRIVADO", descartado, True, "")
 
             Dim idTramite As String = LeeObligatorio(txml, datos, "Id_Tramite", "RENTERIX-DPR/Datos/Id_Tramite")
             Dim codigoRegistro As String = LeeObligatorio(txml, datos, "Codigo_Registro", "RENTERIX-DPR/Datos/Codigo_Registro")

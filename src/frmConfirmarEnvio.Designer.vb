@@ -59,6 +59,7 @@ Partial Class frmConfirmarEnvio
         Me.txtSociedad.Multiline = True
         Me.txtSociedad.ReadOnly = True
         Me.txtSociedad.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+        Me.txtSociedad.TabStop = False
         Me.txtSociedad.Name = "txtSociedad"
         Me.txtSociedad.Size = New System.Drawing.Size(375, 70)
         Me.txtSociedad.TabIndex = 1
