@@ -1,0 +1,151 @@
+Imports System.Net
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Threading
+
+''' <summary>
+''' Arranca el servicio sustituto (stubs/ServicioRegistro, compilado con la solución) en un puerto
+''' libre e instala un certificado de prueba; lo comparten las pruebas de extremo a extremo.
+''' </summary>
+Public Class cServicioEnMarcha
+    Implements IDisposable
+
+    Public ReadOnly Property Url As String
+    Public ReadOnly Property Certificado As X509Certificate2
+    Private ReadOnly _proceso As Process
+    Private ReadOnly _salida As New Text.StringBuilder
+
+    Public Sub New()
+        Dim puerto As Integer = ServicioTests.PuertoLibre()
+        Dim carpetaPruebas As String = Path.GetDirectoryName(New Uri(GetType(cServicioEnMarcha).Assembly.CodeBase).LocalPath)
+        Dim configuracion As String = New DirectoryInfo(carpetaPruebas).Parent.Name
+        Dim raiz As String = carpetaPruebas
+        Do Until File.Exists(Path.Combine(raiz, "RalvaRia.slnx"))
+            raiz = Path.GetDirectoryName(raiz)
+        Loop
+        Dim exe As String = Path.Combine(raiz, "stubs", "ServicioRegistro", "bin", configuracion, "net48", "ServicioRegistro.exe")
+        _proceso = New Process With {.StartInfo = New ProcessStartInfo("mono", """" & exe & """ " & puerto) With {.UseShellExecute = False, .RedirectStandardOutput = True}}
+        AddHandler _proceso.OutputDataReceived, Sub(s, e)
+                                                    SyncLock _salida
+                                                        _salida.AppendLine(e.Data)
+                                                    End SyncLock
+                                                End Sub
+        _proceso.Start()
+        _proceso.BeginOutputReadLine()
+        Url = "http://127.0.0.1:" & puerto
+        For intento As Integer = 1 To 100
+            Try
+                Using cliente As New WebClient
+                    cliente.DownloadString(Url & "/configuracion-errores")
+                End Using
+                Exit For
+            Catch ex As WebException
+                Thread.Sleep(100)
+            End Try
+        Next
+        Certificado = InstalarCertificado("Servicio Pruebas " & puerto)
+    End Sub
+
+    Public ReadOnly Property Registro As String
+        Get
+            SyncLock _salida
+                Return _salida.ToString()
+            End SyncLock
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not _proceso.HasExited Then _proceso.Kill()
+        _proceso.Dispose()
+    End Sub
+End Class
+
+''' <summary>
+''' Las cuatro llamadas públicas de extremo a extremo contra el servicio sustituto, con los
+''' diálogos respondidos desde otro hilo, y la clasificación de un envío fallido de
+''' cComunicaciones.
+''' </summary>
+Public Class ServicioTests
+    Implements IClassFixture(Of cServicioEnMarcha)
+
+    Private ReadOnly _servicio As cServicioEnMarcha
+
+    Public Sub New(ByVal Servicio As cServicioEnMarcha)
+        _servicio = Servicio
+    End Sub
+
+    Public Shared Function PuertoLibre() As Integer
+        Dim oyente As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        oyente.Start()
+        Dim puerto As Integer = CType(oyente.LocalEndpoint, IPEndPoint).Port
+        oyente.Stop()
+        Return puerto
+    End Function
+
+    <Fact>
+    Public Sub EnviarTramite_ClasificaLosFallosYLaRespuestaDeYaEnviado()
+        CargarGlobales()
+        Dim respuestas As New Queue(Of KeyValuePair(Of Integer, String))
+        Dim puerto As Integer = PuertoLibre()
+        Dim oyente As New HttpListener
+        oyente.Prefixes.Add("http://127.0.0.1:" & puerto & "/")
+        oyente.Start()
+        Dim hilo As New Thread(
+            Sub()
+                Try
+                    Do
+                        Dim contexto As HttpListenerContext = oyente.GetContext()
+                        contexto.Request.InputStream.CopyTo(Stream.Null)
+                        Dim respuesta As New KeyValuePair(Of Integer, String)(200, "<Configuracion><PRUEBA><ReenvioActivo>true</ReenvioActivo><ErroresHttpReintentables><Codigo>503</Codigo></ErroresHttpReintentables><ErroreseDocReintentables><Codigo>30</Codigo></ErroreseDocReintentables></PRUEBA></Configuracion>")
+                        If contexto.Request.HttpMethod = "POST" Then respuesta = respuestas.Dequeue()
+                        Dim datos As Byte() = Text.Encoding.UTF8.GetBytes(respuesta.Value)
+                        contexto.Response.StatusCode = respuesta.Key
+                        contexto.Response.ContentType = "text/plain; charset=utf-8"
+                        contexto.Response.OutputStream.Write(datos, 0, datos.Length)
+                        contexto.Response.Close()
+                    Loop
+                Catch ex As Exception
+                End Try
+            End Sub) With {.IsBackground = True}
+        hilo.Start()
+
+        Try
+            MGeneral.Configuracion.Desarrollo.ForzarUrlBase = "http://127.0.0.1:" & puerto
+            MGeneral.Configuracion.Desarrollo.ForzarUrlXmlReenvio = "http://127.0.0.1:" & puerto & "/configuracion-errores"
+            Dim carpeta As String = CarpetaTemporal()
+            Dim certificado As X509Certificate2 = CrearCertificado("Clasificacion", carpeta)
+            Dim zip As String = Path.Combine(carpeta, "x_DPR.zip")
+            File.WriteAllBytes(zip, New Byte() {1, 2, 3})
+
+            Dim casos As New List(Of Tuple(Of Integer, String, RalvaRia.FirmaEnvio.eEnvioReintentable)) From {
+                Tuple.Create(400, "30: Registro temporalmente no disponible", RalvaRia.FirmaEnvio.eEnvioReintentable.Reintentable),
+                Tuple.Create(400, "22: El zip no contiene el DPR del trámite", RalvaRia.FirmaEnvio.eEnvioReintentable.NoReintentable),
+                Tuple.Create(503, "Servicio no disponible", RalvaRia.FirmaEnvio.eEnvioReintentable.Reintentable),
+                Tuple.Create(500, "Error interno", RalvaRia.FirmaEnvio.eEnvioReintentable.NoActivo)}
+            For Each caso In casos
+                respuestas.Enqueue(New KeyValuePair(Of Integer, String)(caso.Item1, caso.Item2))
+                Dim ne As String = "previo", completado As Boolean, reintentable As RalvaRia.FirmaEnvio.eEnvioReintentable
+                Using comunicaciones As New cComunicaciones(certificado)
+                    Assert.False(comunicaciones.EnviarTramite("PRUEBA", "T1", "A1B2C3", "M", "28", zip, "", "", "", "", "", Nothing, ne, completado, reintentable), caso.Item2)
+                    Assert.Equal(cComunicaciones.eCodigoRespuesta.ExcepcionWeb, comunicaciones.CodigoRespuesta)
+                    Assert.Contains(caso.Item1 & "-", comunicaciones.DescripcionError)
+                    Assert.Contains(caso.Item2.Replace("'", "&apos;"), comunicaciones.DescripcionError)
+                End Using
+                Assert.True(completado)
+                Assert.Equal(caso.Item3, reintentable)
+                Assert.Equal("", ne)
+            Next
+
+            respuestas.Enqueue(New KeyValuePair(Of Integer, String)(409, "El envío que está intentando realizar ya se llevó a cabo con éxito"))
+            Using comunicaciones As New cComunicaciones(certificado)
+                Dim ne As String = "previo", completado As Boolean, reintentable As RalvaRia.FirmaEnvio.eEnvioReintentable
+                Assert.True(comunicaciones.EnviarTramite("PRUEBA", "T1", "A1B2C3", "M", "28", zip, "", "", "", "", "", Nothing, ne, completado, reintentable))
+                Assert.Equal(cComunicaciones.eCodigoRespuesta.Correcto, comunicaciones.CodigoRespuesta)
+                Assert.Equal("", ne)
+                Assert.True(completado)
+            End Using
+        Finally
+            oyente.Close()
+        End Try
+    End Sub
+
+End Class
