@@ -81,6 +81,126 @@ Public Class ServicioTests
         Return puerto
     End Function
 
+    ''' <summary>
+    ''' Runs Flujo on an STA thread and, while it lasts, answers from here every form it opens:
+    ''' Responder gets each new form (seen open on two passes) on the form's own thread.
+    ''' </summary>
+    Private Shared Sub ConDialogos(ByVal Flujo As Action, ByVal Responder As Action(Of Form))
+        Dim fallo As Exception = Nothing
+        Dim hilo As New Thread(Sub()
+                                   Try
+                                       Flujo()
+                                   Catch ex As Exception
+                                       fallo = ex
+                                   End Try
+                               End Sub)
+        hilo.SetApartmentState(ApartmentState.STA)
+        hilo.Start()
+        Dim vistos As New List(Of Form), respondidos As New List(Of Form)
+        Dim limite As DateTime = DateTime.Now.AddMinutes(3)
+        Do Until hilo.Join(300)
+            Assert.True(DateTime.Now < limite, "El flujo no ha terminado en 3 minutos")
+            Dim abiertos As New List(Of Form)
+            Try
+                For i As Integer = 0 To Application.OpenForms.Count - 1
+                    abiertos.Add(Application.OpenForms(i))
+                Next
+            Catch ex As Exception
+            End Try
+            For Each formulario As Form In abiertos
+                If respondidos.Contains(formulario) OrElse Not formulario.IsHandleCreated OrElse Not formulario.Visible Then Continue For
+                If Not vistos.Contains(formulario) Then
+                    vistos.Add(formulario)
+                Else
+                    respondidos.Add(formulario)
+                    formulario.BeginInvoke(Sub() Responder(formulario))
+                End If
+            Next
+        Loop
+        If fallo IsNot Nothing Then Throw New Exception("El flujo lanzó una excepción", fallo)
+    End Sub
+
+    ''' <summary>
+    ''' Picks the fixture's certificate and accepts; accepts the confirmation; answers a Yes/No
+    ''' message box with SiNo and any other with OK.
+    ''' </summary>
+    Private Function Responder(ByVal SiNo As String) As Action(Of Form)
+        Return Sub(formulario As Form)
+                   Dim botones As IEnumerable(Of Button) = Controles(formulario).OfType(Of Button)()
+                   Select Case formulario.GetType().Name
+                       Case "frmSeleccionCertificados"
+                           For Each elemento As ListViewItem In CType(formulario.Controls.Find("lvCertificadoMensaje", True)(0), ListView).Items
+                               elemento.Selected = CType(elemento.Tag, X509Certificate2).Thumbprint = _servicio.Certificado.Thumbprint
+                           Next
+                           botones.First(Function(b) b.Name = "btnAceptar").PerformClick()
+                       Case "frmConfirmarEnvio"
+                           botones.First(Function(b) b.Name = "btnAceptar").PerformClick()
+                       Case "MessageBoxForm"
+                           Dim no As Button = botones.FirstOrDefault(Function(b) b.Text.Replace("&", "") = "No")
+                           If no IsNot Nothing Then
+                               botones.First(Function(b) b.Text.Replace("&", "") = SiNo).PerformClick()
+                           Else
+                               botones.First().PerformClick()
+                           End If
+                   End Select
+               End Sub
+    End Function
+
+    Private Shared Function Controles(ByVal Padre As Control) As IEnumerable(Of Control)
+        Return Padre.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Controles(c)))
+    End Function
+
+    Private Shared Function Resumen(ByVal Xml As String, ByVal Nodo As String) As String
+        Dim documento As New Xml.XmlDocument
+        documento.LoadXml(Xml)
+        Return documento.SelectSingleNode("RalvaRia-Respuesta/" & Nodo).InnerText
+    End Function
+
+    <Fact>
+    Public Sub FirmaEnvioDesarrollo_DosDocumentos_RegistraYDejaNEAcuseYZip()
+        Dim carpeta As String = CarpetaTemporal()
+        Dim eDoc As String = EscribireDoc(carpeta)
+        Dim codigo As RalvaRia.FirmaEnvio.eCodigoRespuesta, xml As String = ""
+        ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url & "/", "", _servicio.Url & "/configuracion-errores", ""), Responder("No"))
+
+        Assert.True(codigo = RalvaRia.FirmaEnvio.eCodigoRespuesta.Correcta, xml & _servicio.Registro)
+        Assert.Equal("eDoc_NE.xml", Resumen(xml, "NombreFicheroNE"))
+        Assert.Equal("eDoc_AcuseEntrada.pdf", Resumen(xml, "NombreFicheroAcuseEntrada"))
+        Assert.Equal("eDoc_DPR.zip", Resumen(xml, "NombreFicheroDPRZip"))
+        Dim idTramite As String = Resumen(xml, "Id_Tramite")
+        Assert.Contains("<RENTERIX-NE Id_Tramite=""" & idTramite & """>", File.ReadAllText(Path.Combine(carpeta, "eDoc_NE.xml")))
+        Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(carpeta, "eDoc_AcuseEntrada.pdf")))
+        Assert.True(File.Exists(Path.Combine(carpeta, "eDoc_DPR.zip")))
+        Assert.True(File.Exists(Path.Combine(carpeta, "Desarrollo.LOG")))
+        Assert.Contains(idTramite & " registrado", _servicio.Registro)
+    End Sub
+
+    <Fact>
+    Public Sub ReenvioDesarrollo_DelZipQueDejoUn503_Registra_YOtraVezDaYaEnviado()
+        Using cliente As New WebClient
+            cliente.UploadString(_servicio.Url & "/control/fallar-envios?n=1", "")
+        End Using
+        Dim carpeta As String = CarpetaTemporal()
+        Dim eDoc As String = EscribireDoc(carpeta)
+        Dim codigo As RalvaRia.FirmaEnvio.eCodigoRespuesta, xml As String = ""
+        ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url, "", _servicio.Url & "/configuracion-errores", ""), Responder("No"))
+        Assert.True(codigo = RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorEnviarTramite, xml & _servicio.Registro)
+        Assert.Equal("True", Resumen(xml, "EnvioReintentable"))
+        Assert.Equal("", Resumen(xml, "NombreFicheroAcuseEntrada"))
+
+        Dim zip As String = Path.Combine(carpeta, Resumen(xml, "NombreFicheroDPRZip"))
+        Dim acceso As String = Resumen(xml, "CodAccesoNif"), nombre As String = Resumen(xml, "PresentanteNombreConfirmado")
+        Dim apellidos As String = Resumen(xml, "PresentanteApellidosConfirmados"), correo As String = Resumen(xml, "PresentanteCorreoElectronicoConfirmado")
+        Assert.Equal({"A1B2C3", "Ana", "García López", "ana@example.com"}, {acceso, nombre, apellidos, correo})
+        Dim Reenviar = Sub() ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().ReenvioDesarrollo("PRUEBA", zip, acceso, nombre, apellidos, correo, codigo, xml, "", _servicio.Url, "", _servicio.Url & "/configuracion-errores", ""), Responder("No"))
+        Reenviar()
+        Assert.True(codigo = RalvaRia.FirmaEnvio.eCodigoRespuesta.Correcta, xml & _servicio.Registro)
+        Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(carpeta, "eDoc_AcuseEntrada.pdf")))
+
+        Reenviar()
+        Assert.Equal(RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorEnvioTramiteCorrectoSinNE, codigo)
+    End Sub
+
     <Fact>
     Public Sub EnviarTramite_ClasificaLosFallosYLaRespuestaDeYaEnviado()
         CargarGlobales()
