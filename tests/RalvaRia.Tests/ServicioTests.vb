@@ -23,6 +23,7 @@ Public Class cServicioEnMarcha
             raiz = Path.GetDirectoryName(raiz)
         Loop
         Dim exe As String = Path.Combine(raiz, "stubs", "ServicioRegistro", "bin", configuracion, "net48", "ServicioRegistro.exe")
+        If Not File.Exists(exe) Then Throw New FileNotFoundException("Falta el servicio sustituto: compile RalvaRia.slnx", exe)
         _proceso = New Process With {.StartInfo = New ProcessStartInfo("mono", """" & exe & """ " & puerto) With {.UseShellExecute = False, .RedirectStandardOutput = True}}
         AddHandler _proceso.OutputDataReceived, Sub(s, e)
                                                     SyncLock _salida
@@ -121,30 +122,23 @@ Public Class ServicioTests
     End Sub
 
     ''' <summary>
-    ''' Picks the fixture's certificate and accepts; accepts the confirmation; answers a Yes/No
-    ''' message box with SiNo and any other with OK.
+    ''' Picks the fixture's certificate and accepts; accepts the confirmation; answers No to a
+    ''' Yes/No message box (the retry prompt) and OK to any other.
     ''' </summary>
-    Private Function Responder(ByVal SiNo As String) As Action(Of Form)
-        Return Sub(formulario As Form)
-                   Dim botones As IEnumerable(Of Button) = Controles(formulario).OfType(Of Button)()
-                   Select Case formulario.GetType().Name
-                       Case "frmSeleccionCertificados"
-                           For Each elemento As ListViewItem In CType(formulario.Controls.Find("lvCertificadoMensaje", True)(0), ListView).Items
-                               elemento.Selected = CType(elemento.Tag, X509Certificate2).Thumbprint = _servicio.Certificado.Thumbprint
-                           Next
-                           botones.First(Function(b) b.Name = "btnAceptar").PerformClick()
-                       Case "frmConfirmarEnvio"
-                           botones.First(Function(b) b.Name = "btnAceptar").PerformClick()
-                       Case "MessageBoxForm"
-                           Dim no As Button = botones.FirstOrDefault(Function(b) b.Text.Replace("&", "") = "No")
-                           If no IsNot Nothing Then
-                               botones.First(Function(b) b.Text.Replace("&", "") = SiNo).PerformClick()
-                           Else
-                               botones.First().PerformClick()
-                           End If
-                   End Select
-               End Sub
-    End Function
+    Private Sub Responder(ByVal Formulario As Form)
+        Dim botones As IEnumerable(Of Button) = Controles(Formulario).OfType(Of Button)()
+        Select Case Formulario.GetType().Name
+            Case "frmSeleccionCertificados"
+                For Each elemento As ListViewItem In CType(Formulario.Controls.Find("lvCertificadoMensaje", True)(0), ListView).Items
+                    elemento.Selected = CType(elemento.Tag, X509Certificate2).Thumbprint = _servicio.Certificado.Thumbprint
+                Next
+                botones.First(Function(b) b.Name = "btnAceptar").PerformClick()
+            Case "frmConfirmarEnvio"
+                botones.First(Function(b) b.Name = "btnAceptar").PerformClick()
+            Case "MessageBoxForm"
+                Call If(botones.FirstOrDefault(Function(b) b.Text.Replace("&", "") = "No"), botones.First()).PerformClick()
+        End Select
+    End Sub
 
     Private Shared Function Controles(ByVal Padre As Control) As IEnumerable(Of Control)
         Return Padre.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Controles(c)))
@@ -161,7 +155,7 @@ Public Class ServicioTests
         Dim carpeta As String = CarpetaTemporal()
         Dim eDoc As String = EscribireDoc(carpeta)
         Dim codigo As RalvaRia.FirmaEnvio.eCodigoRespuesta, xml As String = ""
-        ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url & "/", "", _servicio.Url & "/configuracion-errores", ""), Responder("No"))
+        ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url & "/", "", _servicio.Url & "/configuracion-errores", ""), AddressOf Responder)
 
         Assert.True(codigo = RalvaRia.FirmaEnvio.eCodigoRespuesta.Correcta, xml & _servicio.Registro)
         Assert.Equal("eDoc_NE.xml", Resumen(xml, "NombreFicheroNE"))
@@ -183,7 +177,7 @@ Public Class ServicioTests
         Dim carpeta As String = CarpetaTemporal()
         Dim eDoc As String = EscribireDoc(carpeta)
         Dim codigo As RalvaRia.FirmaEnvio.eCodigoRespuesta, xml As String = ""
-        ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url, "", _servicio.Url & "/configuracion-errores", ""), Responder("No"))
+        ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url, "", _servicio.Url & "/configuracion-errores", ""), AddressOf Responder)
         Assert.True(codigo = RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorEnviarTramite, xml & _servicio.Registro)
         Assert.Equal("True", Resumen(xml, "EnvioReintentable"))
         Assert.Equal("", Resumen(xml, "NombreFicheroAcuseEntrada"))
@@ -192,7 +186,7 @@ Public Class ServicioTests
         Dim acceso As String = Resumen(xml, "CodAccesoNif"), nombre As String = Resumen(xml, "PresentanteNombreConfirmado")
         Dim apellidos As String = Resumen(xml, "PresentanteApellidosConfirmados"), correo As String = Resumen(xml, "PresentanteCorreoElectronicoConfirmado")
         Assert.Equal({"A1B2C3", "Ana", "García López", "ana@example.com"}, {acceso, nombre, apellidos, correo})
-        Dim Reenviar = Sub() ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().ReenvioDesarrollo("PRUEBA", zip, acceso, nombre, apellidos, correo, codigo, xml, "", _servicio.Url, "", _servicio.Url & "/configuracion-errores", ""), Responder("No"))
+        Dim Reenviar = Sub() ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().ReenvioDesarrollo("PRUEBA", zip, acceso, nombre, apellidos, correo, codigo, xml, "", _servicio.Url, "", _servicio.Url & "/configuracion-errores", ""), AddressOf Responder)
         Reenviar()
         Assert.True(codigo = RalvaRia.FirmaEnvio.eCodigoRespuesta.Correcta, xml & _servicio.Registro)
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(carpeta, "eDoc_AcuseEntrada.pdf")))
