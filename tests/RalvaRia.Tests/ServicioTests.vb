@@ -3,8 +3,8 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 
 ''' <summary>
-''' Arranca el servicio sustituto (stubs/ServicioRegistro, compilado con la solución) en un puerto
-''' libre e instala un certificado de prueba; lo comparten las pruebas de extremo a extremo.
+''' Arranca el servicio sustituto (stubs/ServicioRegistro, copiado junto a las pruebas) en un
+''' puerto libre e instala un certificado de prueba; lo comparten las pruebas de este fichero.
 ''' </summary>
 Public Class cServicioEnMarcha
     Implements IDisposable
@@ -17,13 +17,8 @@ Public Class cServicioEnMarcha
     Public Sub New()
         Dim puerto As Integer = ServicioTests.PuertoLibre()
         Dim carpetaPruebas As String = Path.GetDirectoryName(New Uri(GetType(cServicioEnMarcha).Assembly.CodeBase).LocalPath)
-        Dim configuracion As String = New DirectoryInfo(carpetaPruebas).Parent.Name
-        Dim raiz As String = carpetaPruebas
-        Do Until File.Exists(Path.Combine(raiz, "RalvaRia.slnx"))
-            raiz = Path.GetDirectoryName(raiz)
-        Loop
-        Dim exe As String = Path.Combine(raiz, "stubs", "ServicioRegistro", "bin", configuracion, "net48", "ServicioRegistro.exe")
-        If Not File.Exists(exe) Then Throw New FileNotFoundException("Falta el servicio sustituto: compile RalvaRia.slnx", exe)
+        Dim exe As String = Path.Combine(carpetaPruebas, "ServicioRegistro.exe")
+        If Not File.Exists(exe) Then Throw New FileNotFoundException("Falta el servicio sustituto", exe)
         _proceso = New Process With {.StartInfo = New ProcessStartInfo("mono", """" & exe & """ " & puerto) With {.UseShellExecute = False, .RedirectStandardOutput = True}}
         AddHandler _proceso.OutputDataReceived, Sub(s, e)
                                                     SyncLock _salida
