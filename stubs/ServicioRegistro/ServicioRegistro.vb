@@ -86,6 +86,7 @@ Module Programa
                 Case "POST /control/fallar-envios"
                     _fallarEnvios = CInt(peticion.QueryString("n"))
                     cuerpo = "fallar-envios: " & _fallarEnvios
+                    _detalle = cuerpo
                     tipo = "text/plain; charset=utf-8"
                 Case Else
                     Throw New cRechazo(404, "No encontrado")
