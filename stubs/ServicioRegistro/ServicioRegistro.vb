@@ -1,6 +1,7 @@
 ' Stand-in for the registry's web service: nothing serves it here, so this console program answers
 ' solicitar-tramite, sello-tiempo, enviar-tramite and configuracion-errores on
-' http://127.0.0.1:PORT/ with the formats of CONTRATO.md, keeping its state in memory.
+' http://127.0.0.1:PORT/ in the formats that the library's cTramite, cFirmaeDoc and ReportePreviewService read and write,
+' keeping its state in memory.
 ' Uso: mono ServicioRegistro.exe [PUERTO] [--fallar-envios N]   (PUERTO por defecto 8490)
 Imports System.IO
 Imports System.IO.Compression
