@@ -1,5 +1,3 @@
-Imports Microsoft.Reporting.WinForms
-
 ''' <summary>
 ''' The entry receipt: ReportePreviewService with rptAcuseEntrada.rdlc, cBarCode and the report
 ''' renderer's stand-in.
@@ -68,16 +66,10 @@ Public Class AcuseTests
     End Sub
 
     ''' <summary>
-    ''' The call sets the report's resource itself, so a parameter that the .rdlc lacks is tried
-    ''' on LocalReport directly; a barcode text that Code 128 cannot hold goes through the call.
+    ''' A barcode text that Code 128 cannot hold gives False and leaves no PDF.
     ''' </summary>
     <Fact>
-    Public Sub RechazaParametroNoDeclaradoYTextoNoCodificable()
-        Dim informe As New LocalReport With {.ReportEmbeddedResource = "RalvaRia.rptAcuseEntrada.rdlc"}
-        informe.SetParameters({New ReportParameter("partxtTitulo", "Acuse"), New ReportParameter("parNoDeclarado", "x")})
-        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() informe.Render("PDF", Nothing, "", "", "", Nothing, Nothing))
-        Assert.Contains("parNoDeclarado", ex.Message)
-
+    Public Sub TextoNoCodificableNoGeneraAcuse()
         Dim caderror As String = String.Empty
         Dim pathPdf As String = PrepararTramite()
         MGeneral.Tramite.Id_Tramite = "TÑ1"

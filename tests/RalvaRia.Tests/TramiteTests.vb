@@ -82,25 +82,58 @@ Public Class TramiteTests
         Assert.Equal("No existe el nodo RENTERIX-DPR/Sello_Tiempo.", caderror)
     End Sub
 
-    ' Modal; otro hilo lanza los pasos con BeginInvoke (uno puede esperar en un MessageBox) y al
-    ' final, si sigue abierto, cierra todo.
+    ' Modal; otro hilo da cada paso por BeginInvoke cuando está la ventana en que actúa. Los pasos
+    ' alternan: uno en el formulario (abierto y sin MessageBox) y el siguiente en el MessageBox que
+    ' ese abrió; tras el último, el formulario se cierra. Si una ventana no llega en un minuto, la
+    ' prueba falla con su nombre y se cierra todo.
     Private Sub Conducir(ByVal Formulario As Form, ByVal ParamArray Pasos() As Action)
+        Dim fallo As String = Nothing
+        Dim nombre As String = Formulario.GetType().Name
         Dim hilo As New Thread(
             Sub()
                 Try
-                    For Each paso As Action In Pasos
-                        Thread.Sleep(400)
-                        Formulario.BeginInvoke(paso)
+                    For i As Integer = 0 To Pasos.Length - 1
+                        Dim paso As Action = Pasos(i), numero As Integer = i + 1, enMensaje As Boolean = i Mod 2 = 1
+                        If Not Esperar(Function() Formulario.Visible AndAlso HayMensaje(Formulario) = enMensaje, fallo) Then
+                            fallo = If(fallo, If(enMensaje, "No apareció el MessageBox del paso " & i & " de " & nombre, nombre & " no quedó libre para el paso " & numero))
+                            Exit For
+                        End If
+                        Formulario.BeginInvoke(New Action(Sub()
+                                                              Try
+                                                                  paso()
+                                                              Catch ex As Exception
+                                                                  fallo = "El paso " & numero & " de " & nombre & " falló: " & ex.ToString()
+                                                              End Try
+                                                          End Sub))
                     Next
-                    Thread.Sleep(800)
-                    If Formulario.Visible Then Formulario.BeginInvoke(New Action(AddressOf CerrarTodos))
+                    If fallo Is Nothing AndAlso Not Esperar(Function() Not Formulario.Visible, fallo) Then fallo = If(fallo, nombre & " sigue abierto tras el último paso")
                 Catch ex As Exception
+                    fallo = If(fallo, ex.ToString())
                 End Try
+                If fallo IsNot Nothing AndAlso Formulario.Visible Then Formulario.BeginInvoke(New Action(AddressOf CerrarTodos))
             End Sub)
         AddHandler Formulario.Shown, Sub() hilo.Start()
         Formulario.ShowDialog()
         hilo.Join()
+        Assert.True(fallo Is Nothing, fallo)
     End Sub
+
+    ' Sondea la condición hasta que se cumple (True), hasta un fallo de un paso o durante un minuto.
+    Private Function Esperar(ByVal Condicion As Func(Of Boolean), ByRef Fallo As String) As Boolean
+        Dim limite As DateTime = DateTime.Now.AddMinutes(1)
+        Do While Fallo Is Nothing AndAlso DateTime.Now < limite
+            Try
+                If Condicion() Then Return True
+            Catch ex As InvalidOperationException ' OpenForms cambió mientras se leía
+            End Try
+            Thread.Sleep(50)
+        Loop
+        Return False
+    End Function
+
+    Private Function HayMensaje(ByVal Formulario As Form) As Boolean
+        Return Application.OpenForms.Cast(Of Form)().Any(Function(x) x IsNot Formulario AndAlso x.Visible AndAlso x.GetType().Name.Contains("MessageBox"))
+    End Function
 
     Private Sub CerrarTodos()
         For Each abierto As Form In Application.OpenForms.Cast(Of Form)().Reverse().ToList()
