@@ -92,10 +92,9 @@ Public Class ServicioTests
                                End Sub)
         hilo.SetApartmentState(ApartmentState.STA)
         hilo.Start()
-        Dim vistos As New List(Of Form), respondidos As New List(Of Form)
+        Dim vistos As New List(Of Form), respondidos As New Dictionary(Of Form, DateTime)
         Dim limite As DateTime = DateTime.Now.AddMinutes(3)
         Do Until hilo.Join(300)
-            Assert.True(DateTime.Now < limite, "El flujo no ha terminado en 3 minutos")
             Dim abiertos As New List(Of Form)
             Try
                 For i As Integer = 0 To Application.OpenForms.Count - 1
@@ -103,12 +102,20 @@ Public Class ServicioTests
                 Next
             Catch ex As Exception
             End Try
+            If DateTime.Now > limite Then
+                ' Closed, so that the flow ends and the next test finds no modal form
+                abiertos.Where(Function(x) x.IsHandleCreated).ToList().ForEach(Sub(x) x.BeginInvoke(New Action(AddressOf x.Close)))
+                Assert.Fail("El flujo no ha terminado en 3 minutos; abiertos: " & String.Join(", ", abiertos.Select(Function(x) x.GetType().Name)))
+            End If
             For Each formulario As Form In abiertos
-                If respondidos.Contains(formulario) OrElse Not formulario.IsHandleCreated OrElse Not formulario.Visible Then Continue For
+                If Not formulario.IsHandleCreated OrElse Not formulario.Visible Then Continue For
+                ' On a busy machine an answer can be lost (the form still open, untouched, nothing over
+                ' it): the newest form, still open 10 s after its answer, is answered again.
+                If respondidos.ContainsKey(formulario) AndAlso (formulario IsNot abiertos.Last() OrElse DateTime.Now < respondidos(formulario).AddSeconds(10)) Then Continue For
                 If Not vistos.Contains(formulario) Then
                     vistos.Add(formulario)
                 Else
-                    respondidos.Add(formulario)
+                    respondidos(formulario) = DateTime.Now
                     formulario.BeginInvoke(Sub() Responder(formulario))
                 End If
             Next
