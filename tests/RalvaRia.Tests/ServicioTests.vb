@@ -92,7 +92,7 @@ Public Class ServicioTests
                                End Sub)
         hilo.SetApartmentState(ApartmentState.STA)
         hilo.Start()
-        Dim vistos As New List(Of Form), respondidos As New Dictionary(Of Form, DateTime)
+        Dim vistos As New List(Of Form), respondidos As New List(Of Form)
         Dim limite As DateTime = DateTime.Now.AddMinutes(3)
         Do Until hilo.Join(300)
             Dim abiertos As New List(Of Form)
@@ -108,14 +108,11 @@ Public Class ServicioTests
                 Assert.Fail("El flujo no ha terminado en 3 minutos; abiertos: " & String.Join(", ", abiertos.Select(Function(x) x.GetType().Name)))
             End If
             For Each formulario As Form In abiertos
-                If Not formulario.IsHandleCreated OrElse Not formulario.Visible Then Continue For
-                ' On a busy machine an answer can be lost (the form still open, untouched, nothing over
-                ' it): the newest form, still open 10 s after its answer, is answered again.
-                If respondidos.ContainsKey(formulario) AndAlso (formulario IsNot abiertos.Last() OrElse DateTime.Now < respondidos(formulario).AddSeconds(10)) Then Continue For
+                If respondidos.Contains(formulario) OrElse Not formulario.IsHandleCreated OrElse Not formulario.Visible Then Continue For
                 If Not vistos.Contains(formulario) Then
                     vistos.Add(formulario)
                 Else
-                    respondidos(formulario) = DateTime.Now
+                    respondidos.Add(formulario)
                     formulario.BeginInvoke(Sub() Responder(formulario))
                 End If
             Next
