@@ -911,6 +911,11 @@ Public Class FirmaEnvio
             '------------------------------------------------------------------------------
             'Se guarda en la clase los datos de entrada
             '------------------------------------------------------------------------------
+            ' Every call is a new filing, so nothing of an earlier call on this instance reaches
+            ' the summary.
+            MGeneral.Tramite = New cTramite
+            _zipgeneradocorrectamente = False
+            _zipenvidadocorrectamente = False
             MGeneral.Tramite.CodigoRespuesta = RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorNoContemplado
             ' CodigoAplicacion and TipoSolicitud are upper-cased before validation and sending.
             MGeneral.Tramite.ParametrosEntrada.CodigoAplicacion = CodigoAplicacion.ToUpper
@@ -1074,6 +1079,10 @@ Public Class FirmaEnvio
             '------------------------------------------------------------------------------
             'Se guarda en la clase los datos de entrada
             '------------------------------------------------------------------------------
+            ' As in FirmaEnvio, every call is a new filing.
+            MGeneral.Tramite = New cTramite
+            _zipgeneradocorrectamente = False
+            _zipenvidadocorrectamente = False
             MGeneral.Tramite.CodigoRespuesta = RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorNoContemplado
             MGeneral.Tramite.ParametrosEntrada.CodigoAplicacion = CodigoAplicacion.ToUpper
             MGeneral.Tramite.TipoEnvio = cTramite.eTipoEnvio.Reenvio
@@ -1216,7 +1225,7 @@ Public Class FirmaEnvio
         MGeneral.Configuracion.Desarrollo.ForzarCodigoRegistro = CodigoRegistroForzado
         'Forzar URL BASE
         '------------------------------------------------------------------------------
-        If UrlBaseServicioForzada.EndsWith("/") Then
+        If UrlBaseServicioForzada IsNot Nothing AndAlso UrlBaseServicioForzada.EndsWith("/") Then
             'Borrar el '/' del final, sino el sistema no es capaz
             UrlBaseServicioForzada = UrlBaseServicioForzada.Substring(0, UrlBaseServicioForzada.Length - 1)
         End If
@@ -1273,7 +1282,7 @@ Public Class FirmaEnvio
 
         'Forzar URL BASE
         '------------------------------------------------------------------------------
-        If UrlBaseServicioForzada.EndsWith("/") Then
+        If UrlBaseServicioForzada IsNot Nothing AndAlso UrlBaseServicioForzada.EndsWith("/") Then
             'Borrar el '/' del final, sino el sistema no es capaz
             UrlBaseServicioForzada = UrlBaseServicioForzada.Substring(0, UrlBaseServicioForzada.Length - 1)
         End If

@@ -154,7 +154,8 @@ Public Class ServicioTests
         Dim carpeta As String = CarpetaTemporal()
         Dim eDoc As String = EscribireDoc(carpeta)
         Dim codigo As RalvaRia.FirmaEnvio.eCodigoRespuesta, xml As String = ""
-        ConDialogos(Sub() Call New RalvaRia.FirmaEnvio().FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url & "/", "", _servicio.Url & "/configuracion-errores", ""), AddressOf Responder)
+        Dim llamada As New RalvaRia.FirmaEnvio
+        ConDialogos(Sub() llamada.FirmaEnvioDesarrollo("PRUEBA", "1.0", "ENVIO", eDoc, False, codigo, xml, "", _servicio.Url & "/", "", _servicio.Url & "/configuracion-errores", ""), AddressOf Responder)
 
         Assert.True(codigo = RalvaRia.FirmaEnvio.eCodigoRespuesta.Correcta, xml & _servicio.Registro)
         Assert.Equal("eDoc_NE.xml", Resumen(xml, "NombreFicheroNE"))
@@ -166,6 +167,11 @@ Public Class ServicioTests
         Assert.True(File.Exists(Path.Combine(carpeta, "eDoc_DPR.zip")))
         Assert.True(File.Exists(Path.Combine(carpeta, "Desarrollo.LOG")))
         Assert.Contains(idTramite & " registrado", _servicio.Registro)
+
+        ' La misma instancia con un eDoc que no existe: el resumen no nombra nada del envío anterior
+        llamada.FirmaEnvio("PRUEBA", "1.0", "ENVIO", Path.Combine(carpeta, "falta.xml"), False, codigo, xml)
+        Assert.Equal(RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorParametrosEntrada, codigo)
+        Assert.Equal({"", "", "", ""}, {"Id_Tramite", "NombreFicheroDPRZip", "NombreFicheroNE", "NombreFicheroAcuseEntrada"}.Select(Function(n) Resumen(xml, n)))
     End Sub
 
     <Fact>
@@ -192,6 +198,11 @@ Public Class ServicioTests
 
         Reenviar()
         Assert.Equal(RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorEnvioTramiteCorrectoSinNE, codigo)
+
+        ' Sin URL base (Nothing) sigue hasta Reenvio, que rechaza el zip que no existe
+        Call New RalvaRia.FirmaEnvio().ReenvioDesarrollo("PRUEBA", Path.Combine(carpeta, "falta.zip"), acceso, nombre, apellidos, correo, codigo, xml, "", Nothing, "", "", "")
+        Assert.Equal(RalvaRia.FirmaEnvio.eCodigoRespuesta.ErrorReenvio, codigo)
+        Assert.Equal("17", Resumen(xml, "CodigoRespuesta"))
     End Sub
 
     <Fact>
