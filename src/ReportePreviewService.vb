@@ -101,9 +101,10 @@ Class ReportePreviewService
             ' The thread culture is saved before rendering and put back afterwards, for both
             ' CurrentCulture and CurrentUICulture.
             Dim saveci As Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+            Dim saveuici As Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentUICulture
             Dim binarioinforme() As Byte = visorInstancia.LocalReport.Render("PDF", Nothing, tipomime, formatoextension, codificacion, streamids, nombreInforme)
             System.Threading.Thread.CurrentThread.CurrentCulture = saveci
-            System.Threading.Thread.CurrentThread.CurrentUICulture = saveci
+            System.Threading.Thread.CurrentThread.CurrentUICulture = saveuici
 
             ' FileMode.Create overwrites any file left at the path.
             outfile = New FileStream(PathFicheroDestino, FileMode.Create)

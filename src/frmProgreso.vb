@@ -379,22 +379,20 @@ Friend Class frmProgreso
                 'si el valor actual es cero salimos (el cálculo contiene una división)
                 If ProgressBar.Value = 0 Then
                     lblTiempoRestante.Text = System.String.Empty
-                    ' Leaving here also skips the Finalizado and _progresofinalizado handling
-                    ' below, so on this tick the timer keeps running and the bar is not filled.
-                    Exit Sub
+                Else
+                    elapsedSpan = Now.Subtract(_Proceso.HoraComienzo)
+                    ' Seconds per percentage point of the current step. For example, 30 s at 25%
+                    ' gives 1.2 s per point and 75 × 1.2 = 90 s, shown as 00:01:30. The estimate
+                    ' only moves when MostrarProgreso updates the bar.
+                    Dim cats_per_progress As Double = elapsedSpan.TotalSeconds / ProgressBar.Value
+                    Dim est_time_left As TimeSpan = TimeSpan.FromSeconds((kMaximoProgress - ProgressBar.Value) * cats_per_progress)
+
+                    Dim horarestante As String = String.Format("{0:00}:{1:00}:{2:00}", CInt(Math.Floor(est_time_left.TotalHours)) _
+                            , CInt(Math.Floor(est_time_left.TotalMinutes)) Mod 60 _
+                            , CInt(Math.Floor(est_time_left.TotalSeconds)) Mod 60)
+
+                    lblTiempoRestante.Text = horarestante
                 End If
-                elapsedSpan = Now.Subtract(_Proceso.HoraComienzo)
-                ' Seconds per percentage point of the current step. For example, 30 s at 25% gives
-                ' 1.2 s per point and 75 × 1.2 = 90 s, shown as 00:01:30. The estimate only moves
-                ' when MostrarProgreso updates the bar.
-                Dim cats_per_progress As Double = elapsedSpan.TotalSeconds / ProgressBar.Value
-                Dim est_time_left As TimeSpan = TimeSpan.FromSeconds((kMaximoProgress - ProgressBar.Value) * cats_per_progress)
-
-                Dim horarestante As String = String.Format("{0:00}:{1:00}:{2:00}", CInt(Math.Floor(est_time_left.TotalHours)) Mod 60 _
-                        , CInt(Math.Floor(est_time_left.TotalMinutes)) Mod 60 _
-                        , CInt(Math.Floor(est_time_left.TotalSeconds)) Mod 60)
-
-                lblTiempoRestante.Text = horarestante
             End If
 
             If _Proceso.Finalizado Then

@@ -42,9 +42,10 @@ Class Base64
         If Formato.ValorNulo(PathFicheroOrigen) Then
             resultado = String.Empty
         Else
+            Dim fstr As FileStream = Nothing
             Try
                 Dim outstream As String = String.Empty
-                Dim fstr As New FileStream(PathFicheroOrigen, FileMode.Open, FileAccess.Read)
+                fstr = New FileStream(PathFicheroOrigen, FileMode.Open, FileAccess.Read)
                 Dim bstr As New BufferedStream(fstr)
                 Dim tbuff(CInt(bstr.Length - 1)) As Byte
                 bstr.Read(tbuff, 0, CInt(bstr.Length))
@@ -54,6 +55,8 @@ Class Base64
                 resultado = Convert.ToBase64String(tbuff)
             Catch ex As Exception
                 resultado = String.Empty
+            Finally
+                If fstr IsNot Nothing Then fstr.Close()
             End Try
         End If
 
@@ -75,7 +78,13 @@ Class Base64
         Dim bytesOutbuf(CByte(transform.OutputBlockSize) - 1) As Byte
 
         Dim inStream As New FileStream(inFileName, FileMode.Open, FileAccess.Read)
-        Dim outStream As New FileStream(outFileName, FileMode.Create, FileAccess.Write)
+        Dim outStream As FileStream
+        Try
+            outStream = New FileStream(outFileName, FileMode.Create, FileAccess.Write)
+        Catch
+            inStream.Close()
+            Throw
+        End Try
 
         Dim bytesInBuf(CInt(inStream.Length - 1)) As Byte
 
@@ -119,7 +128,12 @@ Class Base64
         If Not File.Exists(pathFicheroBinario) Then GoTo LFinal
 
         infile = New FileStream(pathFicheroBinario, FileMode.Open, FileAccess.Read)
-        outfile = New FileStream(pathFicheroDestino, FileMode.Create, FileAccess.Write)
+        Try
+            outfile = New FileStream(pathFicheroDestino, FileMode.Create, FileAccess.Write)
+        Catch
+            infile.Close()
+            Throw
+        End Try
 
         ' Instancia del algoritmo de conversión
         Dim transform As New System.Security.Cryptography.ToBase64Transform()
