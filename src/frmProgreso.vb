@@ -376,7 +376,7 @@ Friend Class frmProgreso
             If _Proceso.TieneValorMaximo Then
                 lblTexTiempoRestante.Text = "Restante"
 
-                'si el valor actual es cero salimos (el cálculo contiene una división)
+                'si el valor actual es cero no se calcula (el cálculo contiene una división)
                 If ProgressBar.Value = 0 Then
                     lblTiempoRestante.Text = System.String.Empty
                 Else
