@@ -224,7 +224,6 @@ Public Class FirmaEnvio
     ''' excess as ErrorTamanioMaximoSuperado.
     ''' </summary>
     Private Function ValidarEntrada() As Boolean
-        Dim _eDoc As New cFirmaeDoc
         Dim _CadError As String = String.Empty
         Try
             If Util.Formato.ValorNulo(MGeneral.Tramite.ParametrosEntrada.CodigoAplicacion) Then
@@ -370,7 +369,7 @@ Public Class FirmaEnvio
 
             MGeneral.Log(cLog.enumNivelLog.Normal, "Tramite.Id_Tramite: " & MGeneral.Tramite.Id_Tramite)
 
-            Dim oDocIdentificacionPresentante As New ceDocIdentificacionPresentante
+            Dim oDocIdentificacionPresentante As ceDocIdentificacionPresentante
 
             oDocIdentificacionPresentante = MGeneral.Tramite.Lista_Identificacion_Presentante(MGeneral.Tramite.IndiceListaIdentificacion_Presentante_Seleccionado)
 
@@ -806,7 +805,6 @@ Public Class FirmaEnvio
             Dim _cComunicaciones = New cComunicaciones(MGeneral.Tramite.CertificadoMensaje.Certificate2)
             tramiteSolicitado = _cComunicaciones.SolicitarTramite(MGeneral.Tramite.ParametrosEntrada.CodigoAplicacion, MGeneral.Tramite.ParametrosEntrada.VersionAplicacion, MGeneral.Tramite.ParametrosEntrada.TipoSolicitud, cadRespuestaXml)
             If tramiteSolicitado = False Then
-                Dim Miregistroid As cComunicaciones.eCodigoRespuesta = _cComunicaciones.CodigoRespuesta
                 MGeneral.Tramite.AsignaRespuesta(eCodigoRespuesta.ErrorSolicitarTramite, _cComunicaciones.DescripcionError)
                 Return False
             End If

@@ -21,11 +21,7 @@ Class ReportePreviewService
     ''' </summary>
     Public Function DameColorCorporativo() As Color
 
-        Dim color2 As Color
-
-        color2 = ColorTranslator.FromHtml("#C5112F")
-
-        Return color2
+        Return ColorTranslator.FromHtml("#C5112F")
 
     End Function
 
@@ -39,7 +35,6 @@ Class ReportePreviewService
         Dim resultado As Boolean = False
         Dim PathFicheroDestino As String = String.Empty
         Dim outfile As FileStream = Nothing
-        Dim vXmlTexto As New XmlTexto
 
         Try
 

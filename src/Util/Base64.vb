@@ -44,7 +44,6 @@ Class Base64
         Else
             Dim fstr As FileStream = Nothing
             Try
-                Dim outstream As String = String.Empty
                 fstr = New FileStream(PathFicheroOrigen, FileMode.Open, FileAccess.Read)
                 Dim bstr As New BufferedStream(fstr)
                 Dim tbuff(CInt(bstr.Length - 1)) As Byte
