@@ -717,7 +717,7 @@ Public Class FirmaEnvio
 
         ' Retry data is written only for a failed result after a completed send. Success, or a
         ' send that never completed, writes an empty EnvioReintentable.
-        If CInt(MGeneral.Tramite.CodigoRespuesta) <> 0 And MGeneral.Tramite.EnvioTramiteCompletado Then
+        If MGeneral.Tramite.CodigoRespuesta <> eCodigoRespuesta.Correcta And MGeneral.Tramite.EnvioTramiteCompletado Then
             Select Case MGeneral.Tramite.EnvioReintentable
 
                 Case eEnvioReintentable.NoActivo

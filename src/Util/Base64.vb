@@ -74,7 +74,7 @@ Class Base64
 
         Dim transform As New System.Security.Cryptography.FromBase64Transform(System.Security.Cryptography.FromBase64TransformMode.IgnoreWhiteSpaces)
         ' FromBase64Transform.OutputBlockSize is 3, so this buffer holds one decoded block.
-        Dim bytesOutbuf(CByte(transform.OutputBlockSize) - 1) As Byte
+        Dim bytesOutbuf(transform.OutputBlockSize - 1) As Byte
 
         Dim inStream As New FileStream(inFileName, FileMode.Open, FileAccess.Read)
         Dim outStream As FileStream
