@@ -994,10 +994,10 @@ Public Class FirmaEnvio
             'Dentro de la estimación decimos que el tamaño de los ficheros de entrada sumado al prev por benchmarking nos
             ' dará el tamaño mínimo del DPR.
             'Coeficientes mejorados segun más información y experiencias de ordenadores potentes
-            Dim a_CoeficientedeCalculodelTamanioDelDPR As Long = MGeneral.Tramite.eDocEntrada.TamanioFicheros() * MGeneral.Configuracion.RatioFicheosAeDoc
+            Dim a_EstimacionBytesDPR As Long = MGeneral.Tramite.eDocEntrada.TamanioFicheros() * MGeneral.Configuracion.RatioFicheosAeDoc
             ' Estimated bytes to send = input file size × RatioFicheosAeDoc × RatioeDocAZip. For
             ' example, 10,000,000 × 2 × 3 = 60,000,000, which is passed to EstimarEsperaRespuesta.
-            a_EstimacionBytesEnvio = a_CoeficientedeCalculodelTamanioDelDPR * MGeneral.Configuracion.RatioeDocAZip
+            a_EstimacionBytesEnvio = a_EstimacionBytesDPR * MGeneral.Configuracion.RatioeDocAZip
 
             MGeneral.Tramite.EstimarEsperaRespuesta(a_EstimacionBytesEnvio, a_EstimacionSegundosMin, a_EstimacionSegundosMax)
 

@@ -87,7 +87,7 @@ Class ReportePreviewService
             ' Every name must match a parameter declared in the .rdlc.
             visorInstancia.LocalReport.SetParameters(parameters)
 
-            Dim nombreInforme() As Warning = Nothing
+            Dim advertencias() As Warning = Nothing
             Dim streamids() As String = Nothing
             Dim tipomime As String = String.Empty
             Dim formatoextension As String = String.Empty
@@ -97,7 +97,7 @@ Class ReportePreviewService
             ' CurrentCulture and CurrentUICulture.
             Dim saveci As Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
             Dim saveuici As Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentUICulture
-            Dim binarioinforme() As Byte = visorInstancia.LocalReport.Render("PDF", Nothing, tipomime, formatoextension, codificacion, streamids, nombreInforme)
+            Dim binarioinforme() As Byte = visorInstancia.LocalReport.Render("PDF", Nothing, tipomime, formatoextension, codificacion, streamids, advertencias)
             System.Threading.Thread.CurrentThread.CurrentCulture = saveci
             System.Threading.Thread.CurrentThread.CurrentUICulture = saveuici
 

@@ -141,7 +141,7 @@ Friend Class cComunicaciones
     ''' </summary>
     Public Function SolicitarTramite(CodigoAplicacion As String, VersionAplicacion As String, TipoSolicitud As String, ByRef XMLeDoc As String) As Boolean
 
-        Dim ReQuest As String
+        Dim Answer As String
         Dim ParametrosDeComunicacion As List(Of ClasParametro)
 
         _CodError = eCodigoRespuesta.Correcto
@@ -164,12 +164,12 @@ Friend Class cComunicaciones
         ParametrosDeComunicacion.Add(New ClasParametro(kSolTra_versionAplicacion, VersionAplicacion))
         ParametrosDeComunicacion.Add(New ClasParametro(kSolTra_tipoSolicitud, TipoSolicitud))
 
-        ReQuest = LlamadaServidor(urlBase & SOLICITUD_TRAMITE, ParametrosDeComunicacion)
+        Answer = LlamadaServidor(urlBase & SOLICITUD_TRAMITE, ParametrosDeComunicacion)
 
         If _CodError <> eCodigoRespuesta.Correcto Then
             SolicitarTramite = False
         Else
-            XMLeDoc = ReQuest
+            XMLeDoc = Answer
             SolicitarTramite = True
         End If
 
@@ -896,15 +896,15 @@ Friend Class cComunicaciones
             If Not (NodoError Is Nothing) Then
                 If Convert.ToBoolean(NodoError.InnerText) = True Then
                     _envioreintentableactivo = True
-                    Dim ListaEE As Xml.XmlNodeList = ConfiguracionDoc.SelectNodes(RutaErrores & "/ErroresHttpReintentables/Codigo")
+                    Dim ListaCodigos As Xml.XmlNodeList = ConfiguracionDoc.SelectNodes(RutaErrores & "/ErroresHttpReintentables/Codigo")
                     ' A non-integer code throws after retries were already switched on, so the
                     ' lists keep only the codes read before it.
-                    For Each NodoError In ListaEE
+                    For Each NodoError In ListaCodigos
                         _listaerroreshttpreintentables.Add(Convert.ToInt32(NodoError.InnerText))
                     Next
 
-                    ListaEE = ConfiguracionDoc.SelectNodes(RutaErrores & "/ErroreseDocReintentables/Codigo")
-                    For Each NodoError In ListaEE
+                    ListaCodigos = ConfiguracionDoc.SelectNodes(RutaErrores & "/ErroreseDocReintentables/Codigo")
+                    For Each NodoError In ListaCodigos
                         _listaerroresedocreintentables.Add(Convert.ToInt32(NodoError.InnerText))
                     Next
                 End If
@@ -998,7 +998,7 @@ Friend Class cComunicaciones
                 System.IO.File.Copy(PathFile, urlErroresReportados & "\" & Path.GetFileName(PathFile))
             End If
 
-        Catch sexo As Net.WebException
+        Catch webExcepcion As Net.WebException
 
         Finally
             BorraFichero(PathFile)

@@ -384,8 +384,8 @@ Friend Class frmProgreso
                     ' Seconds per percentage point of the current step. For example, 30 s at 25%
                     ' gives 1.2 s per point and 75 × 1.2 = 90 s, shown as 00:01:30. The estimate
                     ' only moves when MostrarProgreso updates the bar.
-                    Dim cats_per_progress As Double = elapsedSpan.TotalSeconds / ProgressBar.Value
-                    Dim est_time_left As TimeSpan = TimeSpan.FromSeconds((kMaximoProgress - ProgressBar.Value) * cats_per_progress)
+                    Dim secs_per_progress As Double = elapsedSpan.TotalSeconds / ProgressBar.Value
+                    Dim est_time_left As TimeSpan = TimeSpan.FromSeconds((kMaximoProgress - ProgressBar.Value) * secs_per_progress)
 
                     Dim horarestante As String = String.Format("{0:00}:{1:00}:{2:00}", CInt(Math.Floor(est_time_left.TotalHours)) _
                             , CInt(Math.Floor(est_time_left.TotalMinutes)) Mod 60 _
